@@ -118,7 +118,7 @@ Public Class DcNetUpdate
 
                     ' ** patch
                     If Mspeq > Msieq Then
-                        If CBool(WI.InstallaPatch(mcstDcNetInstalledProductName, mcstDcNetUpdateCode, MspDcNet)) Then
+                        If WI.InstallaPatch(mcstDcNetInstalledProductName, mcstDcNetUpdateCode, MspDcNet) = Mspeq Then
                             SetInconStep(True)
                         Else
                             SetInconStep(False)
