@@ -1,0 +1,138 @@
+''' <summary>
+''' The jobs of DcNetUpdate: the program as it runs (the built DcNetUpdate.exe under mono, with the
+''' stand-ins in stubs/), its window in this process, and WI's public calls in this process.
+''' </summary>
+Public Class UpdateTests
+    Implements IDisposable
+
+    Private Const UpgradeCode As String = "{E7C19C82-8A81-4263-B5BE-9DA00355EB38}"
+    Private Const ProductName As String = "Document Client .NET"
+
+    Private ReadOnly Dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "dcnetupdate-" & Guid.NewGuid().ToString("N"))).FullName
+    Private ReadOnly Packages As String = Directory.CreateDirectory(Path.Combine(Dir, "pkgs")).FullName
+    Private ReadOnly Source As String = Directory.CreateDirectory(Path.Combine(Dir, "source")).FullName
+    Private ReadOnly Products As String = Path.Combine(Dir, "products.txt")
+    Private ReadOnly Client As String = Path.Combine(Dir, "client.sh")
+    Private ReadOnly Mark As String = Path.Combine(Dir, "client-ran")
+
+    Public Sub New()
+        File.WriteAllText(Path.Combine(Packages, ProductName & ".msi"), "ProductCode={NEW}" & vbLf & "ProductName=" & ProductName & vbLf & "ProductVersion=2.0.0" & vbLf & "UpgradeCode=" & UpgradeCode & vbLf)
+        File.WriteAllText(Path.Combine(Packages, ProductName & ".msp"), "UpgradeCode=" & UpgradeCode & vbLf & "ProductVersion=2.1.0" & vbLf)
+        File.WriteAllText(Client, "#!/bin/sh" & vbLf & "touch '" & Mark & "'" & vbLf)
+        Process.Start("chmod", "+x " & Client).WaitForExit()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Dir, True)
+    End Sub
+
+    Private Sub Installed(ByVal ParamArray Lines As String())
+        File.WriteAllText(Products, String.Join(vbLf, Lines) & vbLf)
+    End Sub
+
+    Private Function ProductLine(ByVal Code As String, ByVal Version As String, Optional ByVal Upgrade As String = UpgradeCode, Optional ByVal Package As String = "old.msi") As String
+        Return String.Join(vbTab, Code, ProductName, Upgrade, Version, Source, Package)
+    End Function
+
+    ''' <summary>Runs DcNetUpdate.exe as a user would and waits until its window has closed.</summary>
+    Private Sub RunProgram(ByVal ParamArray Args As String())
+        Dim Stubs As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(Stubs, "stubs", "msiexec.exe"))
+            Stubs = Path.GetDirectoryName(Stubs.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Dim Info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DcNetUpdate.exe") & """ " & String.Join(" ", Args)) With {.UseShellExecute = False}
+        Info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Info.EnvironmentVariables("MSI_PRODUCTS") = Products
+        Info.EnvironmentVariables("PATH") = Path.Combine(Stubs, "stubs") & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH")
+        Using Proc As Process = Process.Start(Info)
+            Assert.True(Proc.WaitForExit(60000), "the window did not close by itself")
+            Assert.Equal(0, Proc.ExitCode)
+        End Using
+    End Sub
+
+    Private Function ClientRan() As Boolean
+        For Attempt As Integer = 1 To 50
+            If File.Exists(Mark) Then Return True
+            Threading.Thread.Sleep(100)
+        Next
+        Return False
+    End Function
+
+    <Fact>
+    Public Sub PackageThenPatchAreInstalledInTheInstallSourceAndTheClientStarts()
+        Installed(ProductLine("{OLD}", "1.0.0"))
+        RunProgram(Packages, "0001.0000.0000.0000", "0002.0000.0000.0000", "0002.0001.0000.0000", Client)
+
+        Assert.Equal(ProductLine("{NEW}", "2.1.0", Package:=ProductName & ".msi"), File.ReadAllText(Products).TrimEnd())
+        Assert.True(File.Exists(Path.Combine(Source, ProductName & ".msi")))
+        Assert.True(File.Exists(Path.Combine(Source, ProductName & ".msp")))
+        Assert.True(ClientRan())
+    End Sub
+
+    <Fact>
+    Public Sub PatchAloneIsAppliedWhenThePackageIsNotNewer()
+        Installed(ProductLine("{NEW}", "2.0.0"))
+        RunProgram(Packages, "0002.0000.0000.0000", "0002.0000.0000.0000", "0002.0001.0000.0000", Client)
+
+        Assert.Equal(ProductLine("{NEW}", "2.1.0"), File.ReadAllText(Products).TrimEnd())
+        Assert.False(File.Exists(Path.Combine(Source, ProductName & ".msi")))
+        Assert.True(ClientRan())
+    End Sub
+
+    <Fact>
+    Public Sub NothingNewerAndNoClientChangesAndStartsNothing()
+        Installed(ProductLine("{NEW}", "2.1.0"))
+        RunProgram(Packages, "0002.0001.0000.0000", "0002.0000.0000.0000", "0002.0001.0000.0000", Path.Combine(Dir, "missing.sh"))
+
+        Assert.Equal(ProductLine("{NEW}", "2.1.0"), File.ReadAllText(Products).TrimEnd())
+        Assert.Empty(Directory.GetFiles(Source))
+    End Sub
+
+    <Fact>
+    Public Sub FewerThanFiveArgumentsCloseAtOnceAndInstallNothing()
+        Installed(ProductLine("{OLD}", "1.0.0"))
+        RunProgram(Packages, "0001.0000.0000.0000", "0002.0000.0000.0000", "0002.0001.0000.0000")
+
+        Assert.Equal(ProductLine("{OLD}", "1.0.0"), File.ReadAllText(Products).TrimEnd())
+        Assert.Empty(Directory.GetFiles(Source))
+    End Sub
+
+    <Fact>
+    Public Sub WindowShowsItsStepsDisablesCloseAndClosesByItself()
+        ' In this process the arguments are the test host's, never five: the window does no work.
+        Dim Frm As New Global.DcNetUpdate.DcNetUpdate()
+        Dim Shown As New List(Of String)
+        AddHandler Frm.FormClosing, Sub()
+                                        Shown.AddRange({Frm.Text, Frm.ControlBox.ToString(), Frm.lblRicercaVersioni.Text, Frm.lblAvvio.Text, Frm.lblVersione.Text})
+                                        Shown.Add(DirectCast(Frm.imgWork_1.Image, Drawing.Bitmap).GetPixel(0, 0).ToArgb().ToString("X"))
+                                        Shown.Add((Frm.imgStep_4.Image IsNot Nothing AndAlso Frm.imgWork_2.Image Is Nothing).ToString())
+                                    End Sub
+        Application.Run(Frm)
+
+        Assert.Equal({"Aggiornamento Document Client .NET", "False", "Versione installata:", "Avvio"}, Shown.GetRange(0, 4))
+        Assert.Matches("^Versione \d+\.\d+\.\d+\.\d+$", Shown(4))
+        Assert.Equal({"FF005ADC", "True"}, Shown.GetRange(5, 2))
+    End Sub
+
+    <Fact>
+    Public Sub WIFindsTheProductByNameAndUpgradeCode()
+        File.WriteAllText(Path.Combine(Source, "present.msi"), "")
+        Installed(String.Join(vbTab, "{OTHER}", ProductName, "{ANOTHER-UPGRADE-CODE}", "9.9.9", Dir, "other.msi"),
+                  ProductLine("{NEW}", "2.10.3", Package:="present.msi"))
+        Environment.SetEnvironmentVariable("MSI_PRODUCTS", Products)
+
+        Assert.Equal("0002.0010.0003.0000", GetMWIInstalledProductVersion(ProductName, UpgradeCode))
+        Assert.Equal("2.10.3", GetMWIInstalledProductVersion(ProductName, UpgradeCode, False))
+        Assert.Equal(Source, GetMWIInstalledProductInstallSource(ProductName, UpgradeCode))
+        Assert.True(IsMWIProductPackagePresent(ProductName, UpgradeCode))
+        Assert.Equal("", GetMWIInstalledProductVersion("Another product", UpgradeCode))
+
+        Installed(ProductLine("{NEW}", "2.10.3", Package:="absent.msi"))
+        Assert.False(IsMWIProductPackagePresent(ProductName, UpgradeCode))
+
+        Dim Exe As String = GetType(UpdateTests).Assembly.Location
+        Assert.Equal("0002.0005.0000.0007", GetMWIInstalledExeVersion(Exe))
+        Assert.Equal("2.5.7", GetMWIInstalledExeVersion(Exe, False))
+    End Sub
+
+End Class
