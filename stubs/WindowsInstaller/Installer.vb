@@ -29,7 +29,7 @@ Public Class Session
     End Property
 End Class
 
-<ComVisible(True), ProgId("WindowsInstaller.Installer")>
+<ProgId("WindowsInstaller.Installer")>
 Public Class InstallerClass
     Implements Installer
 
