@@ -117,7 +117,7 @@ Public Class UpdateTests
     <Fact>
     Public Sub WIFindsTheProductByNameAndUpgradeCode()
         File.WriteAllText(Path.Combine(Source, "present.msi"), "")
-        Installed(String.Join(vbTab, "{OTHER}", ProductName, "{ANOTHER-UPGRADE-CODE}", "9.9.9", Dir, "other.msi"),
+        Installed(ProductLine("{OTHER}", "9.9.9", "{ANOTHER-UPGRADE-CODE}", "other.msi"),
                   ProductLine("{NEW}", "2.10.3", Package:="present.msi"))
         Environment.SetEnvironmentVariable("MSI_PRODUCTS", Products)
 
