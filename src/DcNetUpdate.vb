@@ -33,6 +33,11 @@ Public Class DcNetUpdate
 
     '** inserisce nello step l'icona effettuata
     Private Sub SetInconStep(ByVal Success As Boolean)
+        ' Called from the background work: the icons are set on the window's own thread.
+        If Me.InvokeRequired Then
+            Me.Invoke(New Action(Of Boolean)(AddressOf SetInconStep), Success)
+            Return
+        End If
 
         If Success Then
             Select Case mintStep
@@ -61,6 +66,16 @@ Public Class DcNetUpdate
         ' lands on.
         StepSuccessivo()
     End Sub
+
+    ' ** True when Versione is newer than Rispetto, comparing each part as a number
+    ' ("0001.0000.10000.0000" is newer than "0001.0000.9999.0000"). Other strings are compared as text.
+    Private Function VersioneMaggiore(ByVal Versione As String, ByVal Rispetto As String) As Boolean
+        Dim V1 As Version = Nothing
+        Dim V2 As Version = Nothing
+
+        If Version.TryParse(Versione, V1) AndAlso Version.TryParse(Rispetto, V2) Then Return V1 > V2
+        Return Versione > Rispetto
+    End Function
 
 
     ' ** eventi
@@ -110,14 +125,14 @@ Public Class DcNetUpdate
 
             ' ** aggiorno msi ?
             ' verifico che l'Msi sia la versione che sto cercando e proseguo con il patch
-            If Msieq > RicercaVersioni Then
+            If VersioneMaggiore(Msieq, RicercaVersioni) Then
                 ' The install counts as done only when it returns the same version string that was
                 ' passed on the command line.
                 If WI.InstallaAggiornamento(mcstDcNetInstalledProductName, mcstDcNetUpdateCode, MsiDcNet) = Msieq Then
                     SetInconStep(True)
 
                     ' ** patch
-                    If Mspeq > Msieq Then
+                    If VersioneMaggiore(Mspeq, Msieq) Then
                         If WI.InstallaPatch(mcstDcNetInstalledProductName, mcstDcNetUpdateCode, MspDcNet) = Mspeq Then
                             SetInconStep(True)
                         Else
@@ -134,8 +149,7 @@ Public Class DcNetUpdate
                     SetInconStep(False)
                 End If
             Else ' aggiorno solo patch
-                ' Versions are compared as strings, not as numbers.
-                If Mspeq > RicercaVersioni Then
+                If VersioneMaggiore(Mspeq, RicercaVersioni) Then
                     ' When only the patch is applied, the package step shows the error icon.
                     SetInconStep(False)
 
@@ -168,7 +182,8 @@ Public Class DcNetUpdate
 
 
     Private Sub BackgroundWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker.RunWorkerCompleted
-        ' The form also closes if the work threw an exception, and that error is not shown.
+        ' An error thrown by the work is shown before the form closes.
+        If e.Error IsNot Nothing Then MessageBox.Show(e.Error.Message, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Error)
         Close()
     End Sub
 

@@ -199,6 +199,7 @@ Public Module WI
             ' Blocks until msiexec exits so the version read next reflects the install. The exit
             ' code is not read, so the returned version is the only sign of the outcome.
             Proc.WaitForExit()
+            Proc.Dispose()
             Return GetMWIInstalledProductVersion(InstalledProductName, UpdateCode)
         Catch eX As Exception
             ' Errors are reported in a message box, so this must run where a UI can be shown. It
@@ -222,13 +223,19 @@ Public Module WI
             Dim InstallPath As String
             Dim Proc As Process
 
-            ' Unlike the full package update, the patch is always copied into the source folder
-            ' before it is applied.
-            InstallPath = GetMWIInstalledProductInstallSource(InstalledProductName, UpdateCode) & "\" & Path.GetFileName(PatchPath)
-            File.Copy(PatchPath, InstallPath, True)
+            ' When the product's source folder is known, the patch is copied there and applied from
+            ' that copy. Otherwise it is applied from where it is.
+            InstallPath = GetMWIInstalledProductInstallSource(InstalledProductName, UpdateCode)
+            If InstallPath.Length > 0 Then
+                InstallPath = InstallPath & "\" & Path.GetFileName(PatchPath)
+                File.Copy(PatchPath, InstallPath, True)
+            Else
+                InstallPath = PatchPath
+            End If
             ' /p applies the file as a patch to the installed product.
             Proc = Process.Start("msiexec.exe", String.Concat("/qb /promptrestart /p """, InstallPath, """"))
             Proc.WaitForExit()
+            Proc.Dispose()
             Return GetMWIInstalledProductVersion(InstalledProductName, UpdateCode)
         Catch eX As Exception
             MessageBox.Show(eX.Message, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Error)

@@ -16,14 +16,18 @@ Public Class UpdateTests
     Private ReadOnly Mark As String = Path.Combine(Dir, "client-ran")
 
     Public Sub New()
-        File.WriteAllText(Path.Combine(Packages, ProductName & ".msi"), "ProductCode={NEW}" & vbLf & "ProductName=" & ProductName & vbLf & "ProductVersion=2.0.0" & vbLf & "UpgradeCode=" & UpgradeCode & vbLf)
-        File.WriteAllText(Path.Combine(Packages, ProductName & ".msp"), "UpgradeCode=" & UpgradeCode & vbLf & "ProductVersion=2.1.0" & vbLf)
+        Packaged("2.0.0", "2.1.0")
         File.WriteAllText(Client, "#!/bin/sh" & vbLf & "touch '" & Mark & "'" & vbLf)
         Process.Start("chmod", "+x " & Client).WaitForExit()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(Dir, True)
+    End Sub
+
+    Private Sub Packaged(ByVal PackageVersion As String, ByVal PatchVersion As String)
+        File.WriteAllText(Path.Combine(Packages, ProductName & ".msi"), "ProductCode={NEW}" & vbLf & "ProductName=" & ProductName & vbLf & "ProductVersion=" & PackageVersion & vbLf & "UpgradeCode=" & UpgradeCode & vbLf)
+        File.WriteAllText(Path.Combine(Packages, ProductName & ".msp"), "UpgradeCode=" & UpgradeCode & vbLf & "ProductVersion=" & PatchVersion & vbLf)
     End Sub
 
     Private Sub Installed(ByVal ParamArray Lines As String())
@@ -70,6 +74,16 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub VersionsAreComparedPartByPartAsNumbers()
+        ' A build of 10000 is newer than 9999, though "1" sorts before "9".
+        Installed(ProductLine("{OLD}", "1.0.9999"))
+        Packaged("1.0.10000", "1.0.10001")
+        RunProgram(Packages, "0001.0000.9999.0000", "0001.0000.10000.0000", "0001.0000.10001.0000", Client)
+
+        Assert.Equal(ProductLine("{NEW}", "1.0.10001", Package:=ProductName & ".msi"), File.ReadAllText(Products).TrimEnd())
+    End Sub
+
+    <Fact>
     Public Sub PatchAloneIsAppliedWhenThePackageIsNotNewer()
         Installed(ProductLine("{NEW}", "2.0.0"))
         RunProgram(Packages, "0002.0000.0000.0000", "0002.0000.0000.0000", "0002.0001.0000.0000", Client)
@@ -112,6 +126,35 @@ Public Class UpdateTests
         Assert.Equal({"Aggiornamento Document Client .NET", "False", "Versione installata:", "Avvio"}, Shown.GetRange(0, 4))
         Assert.Matches("^Versione \d+\.\d+\.\d+\.\d+$", Shown(4))
         Assert.Equal({"FF005ADC", "True"}, Shown.GetRange(5, 2))
+    End Sub
+
+    <Fact>
+    Public Sub StepIconsSetByTheBackgroundWorkAreSetOnTheWindowsThread()
+        ' With this check on, as under a debugger, a control touched from another thread throws. The
+        ' window is not shown, so it starts no work of its own.
+        Dim Frm As New Global.DcNetUpdate.DcNetUpdate()
+        Dim Errore As Exception = Nothing
+        Dim Work As New Threading.Thread(Sub()
+                                             Try
+                                                 GetType(Global.DcNetUpdate.DcNetUpdate).GetMethod("SetInconStep", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Frm, {True})
+                                             Catch eX As Exception
+                                                 Errore = eX
+                                             End Try
+                                         End Sub)
+        Control.CheckForIllegalCrossThreadCalls = True
+        Try
+            ' Reading the handles makes the window and its first icon on this thread.
+            Assert.NotEqual(Frm.Handle, Frm.imgWork_1.Handle)
+            Work.Start()
+            Do While Work.IsAlive
+                Application.DoEvents()
+            Loop
+        Finally
+            Control.CheckForIllegalCrossThreadCalls = False
+        End Try
+
+        Assert.Null(Errore)
+        Assert.Equal(&HFF005ADC, DirectCast(Frm.imgWork_1.Image, Drawing.Bitmap).GetPixel(0, 0).ToArgb())
     End Sub
 
     <Fact>
