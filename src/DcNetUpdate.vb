@@ -82,10 +82,7 @@ Public Class DcNetUpdate
     Private Sub frmDcUpdate_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' ** disabilito il pulsante chiudi
-        Dim FrmHandle As Integer
-
-        FrmHandle = Me.Handle()
-        modAbilitaPulsanteChiudi.EnableCloseButton(FrmHandle, False)
+        modAbilitaPulsanteChiudi.EnableCloseButton(Me.Handle, False)
 
         ' ** metto il numero di versione
         lblVersione.Text &= " " & My.Application.Info.Version.ToString

@@ -29,7 +29,6 @@ Public Module WI
     Public Function GetMWIInstalledProductVersion(ByVal InstalledProductName As String, ByVal UpdateCode As String, Optional ByVal StringaEstesa As Boolean = True) As String
         'In questo modo il controllo deve essere effettuato mediante gli UpgradeCode
         Try
-            Dim App As Object
             Dim Installer As WindowsInstaller.Installer
             Dim InstallProductKey As String
             Dim Session As WindowsInstaller.Session
@@ -37,8 +36,7 @@ Public Module WI
             Dim ProductName As String
             Dim Versione() As String
 
-            App = CreateObject("WindowsInstaller.Installer")
-            Installer = App
+            Installer = CreateObject("WindowsInstaller.Installer")
             ' No installer UI is shown while products are opened and queried.
             Installer.UILevel = WindowsInstaller.MsiUILevel.msiUILevelNone
             ' Returns on the first product in the installer's enumeration order that matches both
@@ -97,15 +95,13 @@ Public Module WI
     ''' <returns>Percorso</returns>
     Public Function GetMWIInstalledProductInstallSource(ByVal InstalledProductName As String, ByVal UpdateCode As String) As String
         Try
-            Dim App As Object
             Dim Installer As WindowsInstaller.Installer
             Dim InstallProductKey As String
             Dim Session As WindowsInstaller.Session
             Dim StrUpdateCode As String
             Dim ProductName As String
 
-            App = CreateObject("WindowsInstaller.Installer")
-            Installer = App
+            Installer = CreateObject("WindowsInstaller.Installer")
             Installer.UILevel = WindowsInstaller.MsiUILevel.msiUILevelNone
             For Indice As Integer = 0 To Installer.Products.Count - 1
                 InstallProductKey = Installer.Products(Indice)
@@ -252,15 +248,13 @@ Public Module WI
     ''' <returns>Versione del prodotto</returns>
     Public Function IsMWIProductPackagePresent(ByVal InstalledProductName As String, ByVal UpdateCode As String) As Boolean
         Try
-            Dim App As Object
             Dim Installer As WindowsInstaller.Installer
             Dim InstallProductKey As String
             Dim Session As WindowsInstaller.Session
             Dim ProductName As String
             Dim StrUpdateCode As String
 
-            App = CreateObject("WindowsInstaller.Installer")
-            Installer = App
+            Installer = CreateObject("WindowsInstaller.Installer")
             Installer.UILevel = WindowsInstaller.MsiUILevel.msiUILevelNone
             For Indice As Integer = 0 To Installer.Products.Count - 1
                 InstallProductKey = Installer.Products(Indice)
