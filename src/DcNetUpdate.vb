@@ -32,10 +32,10 @@ Public Class DcNetUpdate
     End Sub
 
     '** inserisce nello step l'icona effettuata
-    Private Sub SetInconStep(ByVal Success As Boolean)
+    Private Sub SetIconStep(ByVal Success As Boolean)
         ' Called from the background work: the icons are set on the window's own thread.
         If Me.InvokeRequired Then
-            Me.Invoke(New Action(Of Boolean)(AddressOf SetInconStep), Success)
+            Me.Invoke(New Action(Of Boolean)(AddressOf SetIconStep), Success)
             Return
         End If
 
@@ -118,7 +118,7 @@ Public Class DcNetUpdate
             Me.BeginInvoke(New UiVersioni(AddressOf UiAggiornaVersioni), RicercaVersioni, Msieq, Mspeq, mcstDcNetInstalledProductName)
 
             ' ricerca delle versioni completata con successo.
-            SetInconStep(True)
+            SetIconStep(True)
 
             ' ** aggiorno msi ?
             ' verifico che l'Msi sia la versione che sto cercando e proseguo con il patch
@@ -126,51 +126,51 @@ Public Class DcNetUpdate
                 ' The install counts as done only when it returns the same version string that was
                 ' passed on the command line.
                 If WI.InstallaAggiornamento(mcstDcNetInstalledProductName, mcstDcNetUpdateCode, MsiDcNet) = Msieq Then
-                    SetInconStep(True)
+                    SetIconStep(True)
 
                     ' ** patch
                     If VersioneMaggiore(Mspeq, Msieq) Then
                         If WI.InstallaPatch(mcstDcNetInstalledProductName, mcstDcNetUpdateCode, MspDcNet) = Mspeq Then
-                            SetInconStep(True)
+                            SetIconStep(True)
                         Else
-                            SetInconStep(False)
+                            SetIconStep(False)
 
                         End If
                     Else
-                        SetInconStep(False)
+                        SetIconStep(False)
                     End If
                 Else
                     ' Both the package and the patch step get the error icon, so each branch makes
                     ' the same number of step calls and the start step stays on the fourth icon.
-                    SetInconStep(False)
-                    SetInconStep(False)
+                    SetIconStep(False)
+                    SetIconStep(False)
                 End If
             Else ' aggiorno solo patch
                 If VersioneMaggiore(Mspeq, RicercaVersioni) Then
                     ' When only the patch is applied, the package step shows the error icon.
-                    SetInconStep(False)
+                    SetIconStep(False)
 
 
                     ' aggiornamento msp su versione precedente
                     If WI.InstallaPatch(mcstDcNetInstalledProductName, mcstDcNetUpdateCode, MspDcNet) = Mspeq Then
-                        SetInconStep(True)
+                        SetIconStep(True)
                     Else
-                        SetInconStep(False)
+                        SetIconStep(False)
                     End If
                 Else
                     ' Both steps are marked as failed for the same reason: the start step must
                     ' land on the fourth icon.
-                    SetInconStep(False)
-                    SetInconStep(False)
+                    SetIconStep(False)
+                    SetIconStep(False)
                 End If
             End If
 
             ' avvio dcnet
             If System.IO.File.Exists(Avvio) Then
                 System.Diagnostics.Process.Start(Avvio)
-                SetInconStep(True)
+                SetIconStep(True)
             Else
-                SetInconStep(False)
+                SetIconStep(False)
             End If
 
         End If

@@ -136,7 +136,7 @@ Public Class UpdateTests
         Dim Errore As Exception = Nothing
         Dim Work As New Threading.Thread(Sub()
                                              Try
-                                                 GetType(Global.DcNetUpdate.DcNetUpdate).GetMethod("SetInconStep", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Frm, {True})
+                                                 GetType(Global.DcNetUpdate.DcNetUpdate).GetMethod("SetIconStep", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Frm, {True})
                                              Catch eX As Exception
                                                  Errore = eX
                                              End Try
